@@ -471,7 +471,7 @@ Public Class AeroWindow
 #Region "Received Overrides"
 
     Protected Overridable Sub OnTitleBarChanged()
-
+        Template = If(IsNothing(TitleBarContent), Templates.AeroWindowNormalTemplate, Templates.AeroWindowTitleBarContentTemplate)
     End Sub
 
     ''' <summary>

@@ -119,7 +119,7 @@ Public Class CaptionHeightConverter
         If destinationType Is GetType(String) Then
             Return value.ToString
         ElseIf destinationType Is GetType(Double) Then
-            Return value.GetHashCode
+            Return CType(value, CaptionHeight).Value
         Else
             Return Nothing
         End If

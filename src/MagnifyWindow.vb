@@ -12,11 +12,11 @@ Imports System.Windows.Controls
 Public Class MagnifyWindow
     Inherits AeroWindow
     ''' <summary>
-    ''' These parts are assigned only in OnApplyTemplate, and SetMagnifier dereferences them, so it
-    ''' needs the template to be applied first.
+    ''' Placeholder elements let SetMagnifier run before any template is applied. OnApplyTemplate
+    ''' replaces them with the template parts.
     ''' </summary>
-    Protected PART_MagnifierSurface As Shape
-    Protected PART_MagnifierContainer As ContentControl
+    Protected PART_MagnifierSurface As Shape = New Rectangle
+    Protected PART_MagnifierContainer As ContentControl = New ContentControl
     Protected MousePosition As Point
     Public Shared ReadOnly MagnifyAmountProperty As DependencyProperty = DependencyProperty.Register(NameOf(MagnifyAmount), GetType(Double), GetType(MagnifyWindow), New PropertyMetadata(AddressOf OnMagnifyAmountChangedStatic))
 
@@ -29,6 +29,15 @@ Public Class MagnifyWindow
             SetValue(MagnifyAmountProperty, Value)
         End Set
     End Property
+
+    Public Sub New()
+        MyBase.New()
+        Template = Templates.MagnifyWindowNormalTemplate
+    End Sub
+
+    Protected Overrides Sub OnTitleBarChanged()
+        Template = If(IsNothing(TitleBarContent), Templates.MagnifyWindowNormalTemplate, Templates.MagnifyWindowTitleBarContentTemplate)
+    End Sub
 
     Protected Shared Sub OnMagnifyAmountChangedStatic(sender As DependencyObject, e As DependencyPropertyChangedEventArgs)
         CType(sender, MagnifyWindow).SetMagnifier()

@@ -14,6 +14,7 @@ Public Module StaticMethods
 	End Function
 
 
+    <System.Runtime.CompilerServices.Extension>
     Friend Sub CopyFrom(toCollection As Controls.RowDefinitionCollection, fromCollection As GridLength())
         ' Clearing first means the collection ends with exactly the given lengths, in order. An
         ' empty array leaves no definitions.
@@ -25,6 +26,7 @@ Public Module StaticMethods
         Next
     End Sub
 
+    <System.Runtime.CompilerServices.Extension>
     Friend Sub CopyFrom(toCollection As Controls.ColumnDefinitionCollection, fromCollection As GridLength())
         toCollection.Clear()
         For Each length In fromCollection

@@ -124,12 +124,11 @@ Windows.DependencyProperty.Register("VisualState", _
         ' When the user has turned visual styles off, the classic ControlPaint drawing below
         ' is used instead.
         If VisualStyleInformation.IsEnabledByUser Then '' If Visual Style is enabled then draw visual styles
-            ' WindowFrameTop has no case below, so it keeps this active caption renderer
-            ' whatever IsActive is. Any other unmatched value also keeps it, so VisualElement
-            ' is never Nothing when used.
+            ' An unmatched value keeps this active caption renderer, so VisualElement is never
+            ' Nothing when used.
             VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.Caption.Active)
             Select Case Element
-                Case VisualStylePiece.Caption
+                Case VisualStylePiece.WindowFrameTop
                     If IsActive Then
                         VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.Caption.Active)
                     Else
@@ -156,7 +155,7 @@ Windows.DependencyProperty.Register("VisualState", _
                 Case VisualStylePiece.CloseButton
                     If IsActive Then
                         Select Case VisualState
-                            Case ButtonVisualState.Hover
+                            Case ButtonVisualState.Hot
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.CloseButton.Hot)
                             Case ButtonVisualState.Pressed
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.CloseButton.Pressed)
@@ -169,7 +168,7 @@ Windows.DependencyProperty.Register("VisualState", _
                 Case VisualStylePiece.MaximizeButton
                     If IsActive Then
                         Select Case VisualState
-                            Case ButtonVisualState.Hover
+                            Case ButtonVisualState.Hot
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MaxButton.Hot)
                             Case ButtonVisualState.Pressed
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MaxButton.Pressed)
@@ -182,7 +181,7 @@ Windows.DependencyProperty.Register("VisualState", _
                 Case VisualStylePiece.RestoreButton
                     If IsActive Then
                         Select Case VisualState
-                            Case ButtonVisualState.Hover
+                            Case ButtonVisualState.Hot
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.RestoreButton.Hot)
                             Case ButtonVisualState.Pressed
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.RestoreButton.Pressed)
@@ -195,7 +194,7 @@ Windows.DependencyProperty.Register("VisualState", _
                 Case VisualStylePiece.MinimizeButton
                     If IsActive Then
                         Select Case VisualState
-                            Case ButtonVisualState.Hover
+                            Case ButtonVisualState.Hot
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MinButton.Hot)
                             Case ButtonVisualState.Pressed
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MinButton.Pressed)

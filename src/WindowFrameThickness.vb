@@ -9,12 +9,12 @@ Imports System.Windows
 <TypeConverter(GetType(WindowFrameThicknessConverter))> _
 Public Structure WindowFrameThickness
 #Region "Variables"
-    Public Shared ReadOnly Full As WindowFrameThickness
+    Public Shared ReadOnly Full As WindowFrameThickness = New WindowFrameThickness(-1, -1, -1, -1)
     Private _TopFrame As Double?
     Private _LeftFrame As Double?
     Private _BottomFrame As Double?
     Private _RightFrame As Double?
-    Public Shared ReadOnly DefaultHeight As CaptionHeight = CaptionHeight.Medium
+    Public Shared ReadOnly DefaultHeight As CaptionHeight = CaptionHeight.DefaultHeight
 #End Region
 
 #Region "Constructors"
