@@ -20,17 +20,25 @@ Public Class AeroWindow
         Background = Brushes.White
         ' Maximize and restore CanExecute both depend on WindowState, so the commands are
         ' requeried on every state change, and the maximize and restore buttons swap.
-        DependencyPropertyDescriptor.FromProperty(Window.WindowStateProperty,
-                                                  GetType(AeroWindow)).AddValueChanged(Me,
-                                                                     Sub(sender, e)
-                                                                         Input.CommandManager.InvalidateRequerySuggested()
-                                                                         UpdateCaptionButtonVisibilities()
+        Dim windowStateChanged As EventHandler = Sub(sender, e)
+                                                     Input.CommandManager.InvalidateRequerySuggested()
+                                                     UpdateCaptionButtonVisibilities()
 
-                                                                     End Sub)
+                                                 End Sub
+        DependencyPropertyDescriptor.FromProperty(Window.WindowStateProperty,
+                                                  GetType(AeroWindow)).AddValueChanged(Me, windowStateChanged)
         ' Any WindowStyle other than SingleBorderWindow is rejected by the handler below.
         DependencyPropertyDescriptor.FromProperty(Window.WindowStyleProperty,
                                                   GetType(AeroWindow)).AddValueChanged(Me,
                                                   AddressOf Me_WindowStyleChanged)
+        ' The descriptors hold their handlers strongly, so they are removed when the window
+        ' closes, or the closed window could never be collected.
+        AddHandler Closed, Sub(sender, e)
+                               DependencyPropertyDescriptor.FromProperty(Window.WindowStateProperty,
+                                                                         GetType(AeroWindow)).RemoveValueChanged(Me, windowStateChanged)
+                               DependencyPropertyDescriptor.FromProperty(Window.WindowStyleProperty,
+                                                                         GetType(AeroWindow)).RemoveValueChanged(Me, AddressOf Me_WindowStyleChanged)
+                           End Sub
 
         ' The chrome must be attached before the Update calls below. The change callbacks for
         ' ActualResizeBorderThickness, ActualCaptionHeight and ActualFrameThickness fetch it with
@@ -804,11 +812,11 @@ Public Class AeroWindow
         If ResizeMode = ResizeMode.CanResize _
                Or ResizeMode = ResizeMode.CanResizeWithGrip Then
             SetValue(SystemApplicableHorizontalFrameHeightKey,
-                     (SystemParameters.ResizeFrameVerticalBorderWidth _
-                      + SystemParameters.WindowNonClientFrameThickness.Left))
-            SetValue(SystemApplicableVerticalFrameWidthKey,
                      (SystemParameters.ResizeFrameHorizontalBorderHeight _
                       + SystemParameters.WindowNonClientFrameThickness.Bottom))
+            SetValue(SystemApplicableVerticalFrameWidthKey,
+                     (SystemParameters.ResizeFrameVerticalBorderWidth _
+                      + SystemParameters.WindowNonClientFrameThickness.Left))
         Else
             SetValue(SystemApplicableHorizontalFrameHeightKey,
                      (SystemParameters.FixedFrameHorizontalBorderHeight _

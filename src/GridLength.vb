@@ -57,9 +57,8 @@ Public Structure CaptionHeight
 	Public Overrides Function Equals(ByVal obj As Object) As Boolean
 		If IsNothing(obj) Then Return False
 		If Not TypeOf obj Is CaptionHeight Then Return False
-		' Equality rests on the stored doubles' hash codes, so any change to GetHashCode changes
-		' equality and both operators too.
-		Return obj.GetHashCode = Me.GetHashCode
+		' Equality compares the stored doubles, and both operators rest on it.
+		Return _Value.Equals(CType(obj, CaptionHeight)._Value)
 	End Function
 
 	''' <summary>
@@ -103,9 +102,9 @@ Public Class CaptionHeightConverter
             If value = "DefaultHeight" Then
                 Return CaptionHeight.DefaultHeight
             Else
-                ' Other text must parse as a Double. The culture argument is not passed on, so the
-                ' current thread culture applies, and non-numeric text throws.
-                Return New CaptionHeight(Double.Parse(value))
+                ' Other text must parse as a Double in the given culture (the thread culture when
+                ' none is given), and non-numeric text throws.
+                Return New CaptionHeight(Double.Parse(value, culture))
             End If
         ElseIf TypeOf value Is Double Then
             Return New CaptionHeight(value)

@@ -18,7 +18,7 @@ Public Class MagnifyWindow
     Protected PART_MagnifierSurface As Shape = New Rectangle
     Protected PART_MagnifierContainer As ContentControl = New ContentControl
     Protected MousePosition As Point
-    Public Shared ReadOnly MagnifyAmountProperty As DependencyProperty = DependencyProperty.Register(NameOf(MagnifyAmount), GetType(Double), GetType(MagnifyWindow), New PropertyMetadata(AddressOf OnMagnifyAmountChangedStatic))
+    Public Shared ReadOnly MagnifyAmountProperty As DependencyProperty = DependencyProperty.Register(NameOf(MagnifyAmount), GetType(Double), GetType(MagnifyWindow), New PropertyMetadata(1.0, AddressOf OnMagnifyAmountChangedStatic))
 
     Public Property MagnifyAmount As Double
         Get
@@ -44,10 +44,6 @@ Public Class MagnifyWindow
     End Sub
 
     Protected Overridable Sub SetMagnifier()
-        ' This reads the container visibility before the steps below change it, so the buttons
-        ' follow the previous state until the next call.
-        UpdateCaptionButtonVisibilities()
-
         ' An amount within 0.01 of 1 counts as no magnification; for example, 1.005 hides the
         ' lens.
         If Math.Abs(MagnifyAmount - 1) > 0.01 Then
@@ -74,6 +70,9 @@ Public Class MagnifyWindow
                 PART_MagnifierContainer.Visibility = Visibility.Hidden
             End If
         End If
+
+        ' The buttons follow the container visibility set above.
+        UpdateCaptionButtonVisibilities()
     End Sub
 
     Public Overrides Sub OnApplyTemplate()

@@ -163,7 +163,7 @@ Windows.DependencyProperty.Register("VisualState", _
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.CloseButton.Normal)
                         End Select
                     Else
-                        VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MaxButton.Disabled)
+                        VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.CloseButton.Disabled)
                     End If
                 Case VisualStylePiece.MaximizeButton
                     If IsActive Then
@@ -189,7 +189,7 @@ Windows.DependencyProperty.Register("VisualState", _
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.RestoreButton.Normal)
                         End Select
                     Else
-                        VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MaxButton.Disabled)
+                        VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.RestoreButton.Disabled)
                     End If
                 Case VisualStylePiece.MinimizeButton
                     If IsActive Then
@@ -202,12 +202,14 @@ Windows.DependencyProperty.Register("VisualState", _
                                 VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MinButton.Normal)
                         End Select
                     Else
-                        VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MaxButton.Disabled)
+                        VisualElement = New VisualStyleRenderer(VisualStyleElement.Window.MinButton.Disabled)
                     End If
             End Select
 
             '' We draw on Heavy Graphics (not PresentationFramework's DrawingContext
-            HeavyGraphics.SetClip(VisualElement.GetBackgroundRegion(HeavyGraphics, New Rectangle(0, 0, ActualWidth, ActualHeight)), Drawing2D.CombineMode.Replace)
+            Using backgroundRegion = VisualElement.GetBackgroundRegion(HeavyGraphics, New Rectangle(0, 0, ActualWidth, ActualHeight))
+                HeavyGraphics.SetClip(backgroundRegion, Drawing2D.CombineMode.Replace)
+            End Using
             ' The clip set just before limits drawing to the piece's background region.
             ' Corners outside that shape stay transparent.
             VisualElement.DrawBackground(HeavyGraphics, New Rectangle(0, 0, ActualWidth, ActualHeight))
@@ -278,23 +280,29 @@ New Rectangle(0, 0, ActualWidth, ActualHeight), CaptionButton.Minimize, ButtonSt
                     ' bottom edge pushed off-bitmap above.
                     HeavyGraphics.FillRectangle(SystemBrushes.Control, 2, 2, CInt(ActualWidth) - 4, CInt(ActualHeight) - 2)
                     ' The gradient sits 2 pixels inside the fill: for 100x30 it is 4,4,92,26,
-                    ' running left to right (angle 0). It needs ActualWidth above 8 and
-                    ' ActualHeight above 4, or the brush rectangle has no area.
-                    HeavyGraphics.FillRectangle(New Drawing2D.LinearGradientBrush( _
+                    ' running left to right (angle 0). A piece 8 pixels wide or 4 high or less
+                    ' leaves the brush rectangle no area, so it gets no gradient.
+                    If CInt(ActualWidth) > 8 And CInt(ActualHeight) > 4 Then
+                        Using gradient As New Drawing2D.LinearGradientBrush( _
      New Rectangle(4, 4, CInt(ActualWidth) - 8, CInt(ActualHeight) - 4), _
      SystemColors.ActiveCaption, _
      SystemColors.GradientActiveCaption, _
-     0.0F), _
-     New Rectangle(4, 4, CInt(ActualWidth) - 8, CInt(ActualHeight) - 4))
+     0.0F)
+                            HeavyGraphics.FillRectangle(gradient, New Rectangle(4, 4, CInt(ActualWidth) - 8, CInt(ActualHeight) - 4))
+                        End Using
+                    End If
 
                 Else
                     HeavyGraphics.FillRectangle(SystemBrushes.Control, 2, 2, CInt(ActualWidth) - 4, CInt(ActualHeight) - 2)
-                    HeavyGraphics.FillRectangle(New Drawing2D.LinearGradientBrush( _
+                    If CInt(ActualWidth) > 8 And CInt(ActualHeight) > 4 Then
+                        Using gradient As New Drawing2D.LinearGradientBrush( _
                     New Rectangle(4, 4, CInt(ActualWidth) - 8, CInt(ActualHeight) - 4), _
                     SystemColors.InactiveCaption, _
                     SystemColors.GradientInactiveCaption, _
-                    0.0F), _
-                    New Rectangle(4, 4, CInt(ActualWidth) - 8, CInt(ActualHeight) - 4))
+                    0.0F)
+                            HeavyGraphics.FillRectangle(gradient, New Rectangle(4, 4, CInt(ActualWidth) - 8, CInt(ActualHeight) - 4))
+                        End Using
+                    End If
                 End If
             ElseIf Element = VisualStylePiece.WindowFrameBottom Then
                 ' Starting at y = -2 pushes the top edge of the border out of view. The bottom
@@ -316,9 +324,12 @@ New Rectangle(0, 0, ActualWidth, ActualHeight), CaptionButton.Minimize, ButtonSt
         End If
 
         '' Draw Bitmap to DrawingContext
-        drawingContext.DrawImage(System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(HeavyBitmap.GetHbitmap, _
+        ' The bitmap source copies the pixels, so the GDI handle made for it is deleted after.
+        Dim hBitmap = HeavyBitmap.GetHbitmap
+        drawingContext.DrawImage(System.Windows.Interop.Imaging.CreateBitmapSourceFromHBitmap(hBitmap, _
             IntPtr.Zero, Windows.Int32Rect.Empty, Windows.Media.Imaging.BitmapSizeOptions.FromEmptyOptions), _
             New Windows.Rect(0, 0, ActualWidth, ActualHeight))
+        WindowsApi.DeleteObject(hBitmap)
     End Sub
 
     ''' <summary>

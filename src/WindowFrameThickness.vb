@@ -73,10 +73,11 @@ Public Structure WindowFrameThickness
     End Function
     ''' <summary>
     ''' Accepts "Full", one value for all sides, or four comma-separated values; spaces are removed
-    ''' and "*" means Nothing. Other counts throw ArgumentException, and an empty part fails in
+    ''' and "*" means Nothing. Numbers are read in the given culture, or the thread culture when
+    ''' none is given. Other counts throw ArgumentException, and an empty part fails in
     ''' Double.Parse.
     ''' </summary>
-    Public Shared Function Parse(str As String) As WindowFrameThickness
+    Public Shared Function Parse(str As String, Optional culture As IFormatProvider = Nothing) As WindowFrameThickness
         If str = "Full" Then Return WindowFrameThickness.Full
         Dim doubles As New List(Of Double?)
         Dim buf As String = ""
@@ -87,7 +88,7 @@ Public Structure WindowFrameThickness
                 If buf = "*" Then
                     doubles.Add(Nothing)
                 Else
-                    doubles.Add(Double.Parse(buf))
+                    doubles.Add(Double.Parse(buf, culture))
                 End If
                 buf = ""
                 commas += 1
@@ -98,7 +99,7 @@ Public Structure WindowFrameThickness
         If buf = "*" Then
             doubles.Add(Nothing)
         Else
-            doubles.Add(Double.Parse(buf))
+            doubles.Add(Double.Parse(buf, culture))
         End If
         If doubles.Count = 1 Then
             ' The conversion to Integer rounds half to even, so "2.5" becomes 2 and "3.5" becomes
@@ -151,7 +152,7 @@ Public Class WindowFrameThicknessConverter
         Return destinationType Is GetType(String) Or destinationType Is GetType(Thickness)
     End Function
     Public Overrides Function ConvertFrom(context As ITypeDescriptorContext, culture As CultureInfo, value As Object) As Object
-        If TypeOf value Is String Then Return WindowFrameThickness.Parse(value)
+        If TypeOf value Is String Then Return WindowFrameThickness.Parse(value, culture)
         If TypeOf value Is Thickness Then
             Dim t As Thickness = CType(value, Thickness)
             ' CInt rounds each side half to even, so a Left of 2.5 becomes 2.

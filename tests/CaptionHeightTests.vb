@@ -1,4 +1,5 @@
 Imports System.ComponentModel
+Imports System.Globalization
 
 Public Class CaptionHeightTests
 
@@ -16,6 +17,18 @@ Public Class CaptionHeightTests
         Assert.Equal(Of Object)(New CaptionHeight(24), converter.ConvertFrom(Nothing, Nothing, "24"))
         Assert.Equal(Of Object)(New CaptionHeight(24), converter.ConvertFrom(Nothing, Nothing, 24.0))
         Assert.Null(converter.ConvertFrom(Nothing, Nothing, 24))
+    End Sub
+
+    <Fact>
+    Public Sub ConvertersReadTextInTheCultureTheyAreGiven()
+        Dim threadCulture = CultureInfo.CurrentCulture
+        CultureInfo.CurrentCulture = New CultureInfo("de-DE")
+        Try
+            Assert.Equal(Of Object)(New CaptionHeight(1.5), New CaptionHeightConverter().ConvertFrom(Nothing, CultureInfo.InvariantCulture, "1.5"))
+            Assert.Equal(Of Object)(New WindowFrameThickness(2, 2, 2, 2), WindowFrameThickness.Parse("2.5", CultureInfo.InvariantCulture))
+        Finally
+            CultureInfo.CurrentCulture = threadCulture
+        End Try
     End Sub
 
     <Fact>
