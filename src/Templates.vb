@@ -13,7 +13,7 @@ Public Module Templates
     ''' Builds a fresh template tree on every call. titleBarContent swaps the icon and title for
     ''' the TitleBarContent value, and magnify adds the magnifier surface on top.
     ''' </summary>
-    Friend Function CreateNormalAeroWidowTemplate(ByVal titleBarContent As Boolean, ByVal magnify As Boolean) As Object
+    Friend Function CreateNormalAeroWindowTemplate(ByVal titleBarContent As Boolean, ByVal magnify As Boolean) As Object
 
         ' One Binding instance serves all four edges. Each element gets its own binding
         ' expression, and BasicFrameVisibility hides or shows the whole frame together.
@@ -63,12 +63,12 @@ Public Module Templates
         tmp_FrameRight.SetBinding(UIElement.VisibilityProperty, tmp_WindowFrameVisibilityBinding)
         tmp_FrameRight.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_WindowIsActiveBinding)
 
-        Dim tmp_MagnifierContentPresenter As New FrameworkElementFactory(GetType(ContentPresenter))
-        tmp_MagnifierContentPresenter.SetValue(Grid.RowProperty, 2)
-        tmp_MagnifierContentPresenter.SetValue(Grid.ColumnProperty, 1)
+        Dim tmp_ContentPresenter As New FrameworkElementFactory(GetType(ContentPresenter))
+        tmp_ContentPresenter.SetValue(Grid.RowProperty, 2)
+        tmp_ContentPresenter.SetValue(Grid.ColumnProperty, 1)
         ' This is the only place the window's Content is presented, so removing it leaves the
         ' window's content unshown.
-        tmp_MagnifierContentPresenter.SetBinding(ContentPresenter.ContentProperty, New Binding With {
+        tmp_ContentPresenter.SetBinding(ContentPresenter.ContentProperty, New Binding With {
             .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent),
             .Path = New PropertyPath(ContentControl.ContentProperty)
         })
@@ -78,8 +78,7 @@ Public Module Templates
         tmp_ContentGrid.SetValue(Grid.ClipToBoundsProperty, False)
         tmp_ContentGrid.SetValue(Grid.RowSpanProperty, 4)
         tmp_ContentGrid.SetValue(Grid.ColumnSpanProperty, 3)
-        tmp_ContentGrid.SetValue(Grid.ClipToBoundsProperty, False)
-        tmp_ContentGrid.AppendChild(tmp_MagnifierContentPresenter)
+        tmp_ContentGrid.AppendChild(tmp_ContentPresenter)
         Dim tmp_Shadow As New DropShadowEffect With
             {
                 .ShadowDepth = 0,
@@ -92,13 +91,13 @@ Public Module Templates
                 .Opacity = 0.8
             }
 
-        Dim tmp_Trigger1 As New Trigger() With
+        Dim tmp_MouseOverTrigger As New Trigger() With
            {
                .Property = UIElement.IsMouseOverProperty,
                .Value = True
            }
 
-        Dim tmp_Trigger2 As New Trigger() With
+        Dim tmp_PressedTrigger As New Trigger() With
             {
                 .Property = ButtonBase.IsPressedProperty,
                 .Value = True
@@ -106,13 +105,13 @@ Public Module Templates
 
         ' The setter targets the element by the name "VisualStylePiece", so each button
         ' template's VisualTree.Name must stay exactly that string. Renaming one side stops
-        ' the hover and pressed looks. Trigger2 is added after Trigger1, so while a button is
-        ' both hovered and pressed the Pressed state wins, because later triggers take
-        ' precedence.
-        tmp_Trigger1.Setters.Add(New Setter(VisualStyleWindowElement.VisualStateProperty, ButtonVisualState.Hot, "VisualStylePiece"))
-        tmp_Trigger2.Setters.Add(New Setter(VisualStyleWindowElement.VisualStateProperty, ButtonVisualState.Pressed, "VisualStylePiece"))
+        ' the hover and pressed looks. The pressed trigger is added after the mouse-over trigger,
+        ' so while a button is both hovered and pressed the Pressed state wins, because later
+        ' triggers take precedence.
+        tmp_MouseOverTrigger.Setters.Add(New Setter(VisualStyleWindowElement.VisualStateProperty, ButtonVisualState.Hot, "VisualStylePiece"))
+        tmp_PressedTrigger.Setters.Add(New Setter(VisualStyleWindowElement.VisualStateProperty, ButtonVisualState.Pressed, "VisualStylePiece"))
 
-        Dim tmp_IsEnabledBindTemp As New Binding With {
+        Dim tmp_IsEnabledBinding As New Binding With {
           .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent),
           .Path = New PropertyPath(UIElement.IsEnabledProperty)
       }
@@ -123,12 +122,12 @@ Public Module Templates
         tmp_CloseButtonTemplate.VisualTree.SetValue(VisualStyleWindowElement.ElementProperty, VisualStylePiece.CloseButton)
         tmp_CloseButtonTemplate.VisualTree.Name = "VisualStylePiece"
         tmp_CloseButtonTemplate.VisualTree.SetValue(FrameworkElement.MarginProperty, New Thickness(2))
-        tmp_CloseButtonTemplate.Triggers.Add(tmp_Trigger1)
-        tmp_CloseButtonTemplate.Triggers.Add(tmp_Trigger2)
+        tmp_CloseButtonTemplate.Triggers.Add(tmp_MouseOverTrigger)
+        tmp_CloseButtonTemplate.Triggers.Add(tmp_PressedTrigger)
         ' Inside the button template the templated parent is the Button, not the window. The
         ' piece therefore shows its active look while the button is enabled, and that follows
         ' the command's CanExecute.
-        tmp_CloseButtonTemplate.VisualTree.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_IsEnabledBindTemp)
+        tmp_CloseButtonTemplate.VisualTree.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_IsEnabledBinding)
 
         Dim tmp_MaximizeButtonTemplate As New ControlTemplate(GetType(Button)) With {
                                   .VisualTree = New FrameworkElementFactory(GetType(VisualStyleWindowElement))
@@ -136,9 +135,9 @@ Public Module Templates
         tmp_MaximizeButtonTemplate.VisualTree.SetValue(VisualStyleWindowElement.ElementProperty, VisualStylePiece.MaximizeButton)
         tmp_MaximizeButtonTemplate.VisualTree.Name = "VisualStylePiece"
         tmp_MaximizeButtonTemplate.VisualTree.SetValue(FrameworkElement.MarginProperty, New Thickness(2))
-        tmp_MaximizeButtonTemplate.Triggers.Add(tmp_Trigger1)
-        tmp_MaximizeButtonTemplate.Triggers.Add(tmp_Trigger2)
-        tmp_MaximizeButtonTemplate.VisualTree.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_IsEnabledBindTemp)
+        tmp_MaximizeButtonTemplate.Triggers.Add(tmp_MouseOverTrigger)
+        tmp_MaximizeButtonTemplate.Triggers.Add(tmp_PressedTrigger)
+        tmp_MaximizeButtonTemplate.VisualTree.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_IsEnabledBinding)
 
         Dim tmp_RestoreButtonTemplate As New ControlTemplate(GetType(Button)) With {
                                   .VisualTree = New FrameworkElementFactory(GetType(VisualStyleWindowElement))
@@ -146,9 +145,9 @@ Public Module Templates
         tmp_RestoreButtonTemplate.VisualTree.SetValue(VisualStyleWindowElement.ElementProperty, VisualStylePiece.RestoreButton)
         tmp_RestoreButtonTemplate.VisualTree.Name = "VisualStylePiece"
         tmp_RestoreButtonTemplate.VisualTree.SetValue(FrameworkElement.MarginProperty, New Thickness(2))
-        tmp_RestoreButtonTemplate.Triggers.Add(tmp_Trigger1)
-        tmp_RestoreButtonTemplate.Triggers.Add(tmp_Trigger2)
-        tmp_RestoreButtonTemplate.VisualTree.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_IsEnabledBindTemp)
+        tmp_RestoreButtonTemplate.Triggers.Add(tmp_MouseOverTrigger)
+        tmp_RestoreButtonTemplate.Triggers.Add(tmp_PressedTrigger)
+        tmp_RestoreButtonTemplate.VisualTree.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_IsEnabledBinding)
 
         Dim tmp_MinimizeButtonTemplate As New ControlTemplate(GetType(Button)) With {
                                   .VisualTree = New FrameworkElementFactory(GetType(VisualStyleWindowElement))
@@ -156,9 +155,9 @@ Public Module Templates
         tmp_MinimizeButtonTemplate.VisualTree.SetValue(VisualStyleWindowElement.ElementProperty, VisualStylePiece.MinimizeButton)
         tmp_MinimizeButtonTemplate.VisualTree.Name = "VisualStylePiece"
         tmp_MinimizeButtonTemplate.VisualTree.SetValue(FrameworkElement.MarginProperty, New Thickness(2))
-        tmp_MinimizeButtonTemplate.Triggers.Add(tmp_Trigger1)
-        tmp_MinimizeButtonTemplate.Triggers.Add(tmp_Trigger2)
-        tmp_MinimizeButtonTemplate.VisualTree.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_IsEnabledBindTemp)
+        tmp_MinimizeButtonTemplate.Triggers.Add(tmp_MouseOverTrigger)
+        tmp_MinimizeButtonTemplate.Triggers.Add(tmp_PressedTrigger)
+        tmp_MinimizeButtonTemplate.VisualTree.SetBinding(VisualStyleWindowElement.IsActiveProperty, tmp_IsEnabledBinding)
 
 
         Dim tmp_CloseButton As New FrameworkElementFactory(GetType(Button))
@@ -230,12 +229,12 @@ Public Module Templates
             .Path = New PropertyPath(AeroWindow.TitleBarContentProperty)
         }
 
-        Dim triplicate2 As New FrameworkElementFactory(GetType(ContentControl))
-        triplicate2.SetBinding(ContentControl.ContentProperty, tmp_TitleBarContentBind)
+        Dim tmp_TitleBarContent As New FrameworkElementFactory(GetType(ContentControl))
+        tmp_TitleBarContent.SetBinding(ContentControl.ContentProperty, tmp_TitleBarContentBind)
         ' Without this, clicks on custom title-bar content count as caption clicks and never
         ' reach its controls.
-        triplicate2.SetValue(WindowChrome.IsHitTestVisibleInChromeProperty, True)
-        triplicate2.SetValue(UIElement.ClipToBoundsProperty, False)
+        tmp_TitleBarContent.SetValue(WindowChrome.IsHitTestVisibleInChromeProperty, True)
+        tmp_TitleBarContent.SetValue(UIElement.ClipToBoundsProperty, False)
 
         'Caption
         Dim tmp_CaptionDockPanel As New FrameworkElementFactory(GetType(DockPanel))
@@ -259,49 +258,49 @@ Public Module Templates
         ' left-docked icon. The icon and title are not created at all when titleBarContent is
         ' True.
         If titleBarContent Then
-            tmp_CaptionDockPanel.AppendChild(triplicate2)
+            tmp_CaptionDockPanel.AppendChild(tmp_TitleBarContent)
         Else
             Dim tmp_IconButtonTemplate As New ControlTemplate(GetType(Button)) With {
                     .VisualTree = New FrameworkElementFactory(GetType(ContentPresenter))
                 }
-            Dim tmp_Icun As New FrameworkElementFactory(GetType(Controls.Image))
-            tmp_Icun.SetValue(FrameworkElement.WidthProperty, 16.0)
-            tmp_Icun.SetValue(FrameworkElement.HeightProperty, 16.0)
-            tmp_Icun.SetBinding(Controls.Image.SourceProperty, New Binding() With {
+            Dim tmp_Icon As New FrameworkElementFactory(GetType(Controls.Image))
+            tmp_Icon.SetValue(FrameworkElement.WidthProperty, 16.0)
+            tmp_Icon.SetValue(FrameworkElement.HeightProperty, 16.0)
+            tmp_Icon.SetBinding(Controls.Image.SourceProperty, New Binding() With {
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent),
                 .Path = New PropertyPath(Window.IconProperty)
                 })
 
-            Dim tmp_IcunButton As New FrameworkElementFactory(GetType(Button))
-            tmp_IcunButton.SetValue(DockPanel.DockProperty, Dock.Left)
-            tmp_IcunButton.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Center)
-            tmp_IcunButton.SetValue(WindowChrome.IsHitTestVisibleInChromeProperty, True)
-            tmp_IcunButton.SetValue(FrameworkElement.WidthProperty, 16.0)
-            tmp_IcunButton.SetValue(FrameworkElement.HeightProperty, 16.0)
+            Dim tmp_IconButton As New FrameworkElementFactory(GetType(Button))
+            tmp_IconButton.SetValue(DockPanel.DockProperty, Dock.Left)
+            tmp_IconButton.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Center)
+            tmp_IconButton.SetValue(WindowChrome.IsHitTestVisibleInChromeProperty, True)
+            tmp_IconButton.SetValue(FrameworkElement.WidthProperty, 16.0)
+            tmp_IconButton.SetValue(FrameworkElement.HeightProperty, 16.0)
             ' Press mode runs the command on mouse down rather than on release.
-            tmp_IcunButton.SetValue(ButtonBase.ClickModeProperty, ClickMode.Press)
+            tmp_IconButton.SetValue(ButtonBase.ClickModeProperty, ClickMode.Press)
             ' The template is a bare ContentPresenter, so the button draws only the 16 × 16
             ' icon with no button chrome.
-            tmp_IcunButton.SetValue(Control.TemplateProperty, tmp_IconButtonTemplate)
-            tmp_IcunButton.SetValue(ButtonBase.CommandProperty, SystemCommands.ShowSystemMenuCommand)
-            tmp_IcunButton.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Top)
-            tmp_IcunButton.AppendChild(tmp_Icun)
+            tmp_IconButton.SetValue(Control.TemplateProperty, tmp_IconButtonTemplate)
+            tmp_IconButton.SetValue(ButtonBase.CommandProperty, SystemCommands.ShowSystemMenuCommand)
+            tmp_IconButton.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Top)
+            tmp_IconButton.AppendChild(tmp_Icon)
 
 
-            Dim tmp_Shema As New FrameworkElementFactory(GetType(TextBlock))
-            tmp_Shema.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Center)
-            tmp_Shema.SetBinding(TextBlock.TextProperty, New Binding() With {
+            Dim tmp_Title As New FrameworkElementFactory(GetType(TextBlock))
+            tmp_Title.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Center)
+            tmp_Title.SetBinding(TextBlock.TextProperty, New Binding() With {
                 .RelativeSource = New RelativeSource(RelativeSourceMode.TemplatedParent),
                 .Path = New PropertyPath(Window.TitleProperty)
                 })
-            tmp_Shema.SetValue(FrameworkElement.HorizontalAlignmentProperty, HorizontalAlignment.Center)
+            tmp_Title.SetValue(FrameworkElement.HorizontalAlignmentProperty, HorizontalAlignment.Center)
             ' A zero-depth white shadow lies evenly on all sides of the text, giving it a glow
             ' rather than an offset shadow.
-            tmp_Shema.SetValue(UIElement.EffectProperty, tmp_Shadow)
-            tmp_Shema.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Top)
+            tmp_Title.SetValue(UIElement.EffectProperty, tmp_Shadow)
+            tmp_Title.SetValue(FrameworkElement.VerticalAlignmentProperty, VerticalAlignment.Top)
 
-            tmp_CaptionDockPanel.AppendChild(tmp_IcunButton)
-            tmp_CaptionDockPanel.AppendChild(tmp_Shema)
+            tmp_CaptionDockPanel.AppendChild(tmp_IconButton)
+            tmp_CaptionDockPanel.AppendChild(tmp_Title)
         End If
 
         tmp_ContentGrid.AppendChild(tmp_CaptionDockPanel)
@@ -336,12 +335,12 @@ Public Module Templates
         tmp_MagnifierOuterBorder.SetValue(Border.BorderBrushProperty, Media.Brushes.Black)
         tmp_MagnifierOuterBorder.AppendChild(tmp_MagnifierInnerBorder)
 
-        Dim tmp_MagnifierBorder As New FrameworkElementFactory(GetType(ContentControl))
+        Dim tmp_MagnifierContainer As New FrameworkElementFactory(GetType(ContentControl))
         ' The PART_ names are the only way to reach these elements from outside the template.
         ' Renaming one detaches any lookup by that name.
-        tmp_MagnifierBorder.Name = "PART_MagnifierContainer"
-        tmp_MagnifierBorder.SetValue(Control.BackgroundProperty, Media.Brushes.White)
-        tmp_MagnifierBorder.AppendChild(tmp_MagnifierOuterBorder)
+        tmp_MagnifierContainer.Name = "PART_MagnifierContainer"
+        tmp_MagnifierContainer.SetValue(Control.BackgroundProperty, Media.Brushes.White)
+        tmp_MagnifierContainer.AppendChild(tmp_MagnifierOuterBorder)
 
 
         ''''''''''''''''''''''''''''''''''''''''''
@@ -363,7 +362,7 @@ Public Module Templates
         If magnify Then
             ' Appended last, so the magnifier sits above the frame, background and content in
             ' z-order. Without magnify it is not in the tree at all.
-            tmp_ChromeGrid.AppendChild(tmp_MagnifierBorder)
+            tmp_ChromeGrid.AppendChild(tmp_MagnifierContainer)
         End If
 
         Dim tmp_ResultControlTemplate As New ControlTemplate
@@ -377,25 +376,25 @@ Public Module Templates
     ''' </summary>
     Public ReadOnly Property AeroWindowNormalTemplate As ControlTemplate
         Get
-            Return CreateNormalAeroWidowTemplate(False, False)
+            Return CreateNormalAeroWindowTemplate(False, False)
         End Get
     End Property
 
     Public ReadOnly Property AeroWindowTitleBarContentTemplate As ControlTemplate
         Get
-            Return CreateNormalAeroWidowTemplate(True, False)
+            Return CreateNormalAeroWindowTemplate(True, False)
         End Get
     End Property
 
     Public ReadOnly Property MagnifyWindowNormalTemplate As ControlTemplate
         Get
-            Return CreateNormalAeroWidowTemplate(False, True)
+            Return CreateNormalAeroWindowTemplate(False, True)
         End Get
     End Property
 
     Public ReadOnly Property MagnifyWindowTitleBarContentTemplate As ControlTemplate
         Get
-            Return CreateNormalAeroWidowTemplate(True, True)
+            Return CreateNormalAeroWindowTemplate(True, True)
         End Get
     End Property
 
