@@ -7,7 +7,7 @@ Imports System.Windows.Input
 Imports System.Windows.Controls
 
 ''' <summary>
-''' A base clase for a MagnifyWindow. All it does is expose a MagnifyAmount property, implement a MagnifyWindowTemplate, and allow you to assign a special custom-drawn surface (usually a VisualBrush of the window) to the Fill of some part of the template that will "appear" to be a LensFlare or Lens Magnification.
+''' A base class for a MagnifyWindow. All it does is expose a MagnifyAmount property, implement a MagnifyWindowTemplate, and allow you to assign a special custom-drawn surface (usually a VisualBrush of the window) to the Fill of some part of the template that will "appear" to be a LensFlare or Lens Magnification.
 ''' </summary>
 Public Class MagnifyWindow
     Inherits AeroWindow
@@ -51,15 +51,15 @@ Public Class MagnifyWindow
                 PART_MagnifierContainer.Visibility = Visibility.Visible
             End If
 
-            Dim temp1 = New VisualBrush(PART_ContentGrid)
+            Dim magnifiedBrush = New VisualBrush(PART_ContentGrid)
             ' The source rectangle is centered on the mouse and is the surface size divided by the
             ' amount. For a 200x100 surface, amount 2 and mouse (300,150), it is (250,125,100,50),
             ' stretched to fill the surface.
-            temp1.Viewbox = New Rect(MousePosition.X - PART_MagnifierSurface.ActualWidth / 2 / MagnifyAmount, MousePosition.Y - PART_MagnifierSurface.ActualHeight / 2 / MagnifyAmount, PART_MagnifierSurface.ActualWidth / MagnifyAmount, PART_MagnifierSurface.ActualHeight / MagnifyAmount)
-            temp1.ViewportUnits = BrushMappingMode.RelativeToBoundingBox
-            temp1.Viewport = New Rect(0, 0, 1, 1)
-            temp1.ViewboxUnits = BrushMappingMode.Absolute
-            PART_MagnifierSurface.Fill = temp1
+            magnifiedBrush.Viewbox = New Rect(MousePosition.X - PART_MagnifierSurface.ActualWidth / 2 / MagnifyAmount, MousePosition.Y - PART_MagnifierSurface.ActualHeight / 2 / MagnifyAmount, PART_MagnifierSurface.ActualWidth / MagnifyAmount, PART_MagnifierSurface.ActualHeight / MagnifyAmount)
+            magnifiedBrush.ViewportUnits = BrushMappingMode.RelativeToBoundingBox
+            magnifiedBrush.Viewport = New Rect(0, 0, 1, 1)
+            magnifiedBrush.ViewboxUnits = BrushMappingMode.Absolute
+            PART_MagnifierSurface.Fill = magnifiedBrush
 
             ' This shift centers the lens on the pointer. It relies on the top/left alignment set
             ' in OnApplyTemplate.
@@ -80,16 +80,16 @@ Public Class MagnifyWindow
 
         ' Missing parts are replaced by new elements outside the visual tree, so later code never
         ' meets Nothing but no lens is shown.
-        Dim t = Me.Template.FindName("PART_MagnifierSurface", Me)
-        If TypeOf t Is Shape Then
-            PART_MagnifierSurface = t
+        Dim part = Me.Template.FindName("PART_MagnifierSurface", Me)
+        If TypeOf part Is Shape Then
+            PART_MagnifierSurface = part
         Else
             PART_MagnifierSurface = New Rectangle
         End If
 
-        t = Me.Template.FindName("PART_MagnifierContainer", Me)
-        If TypeOf t Is ContentControl Then
-            PART_MagnifierContainer = t
+        part = Me.Template.FindName("PART_MagnifierContainer", Me)
+        If TypeOf part Is ContentControl Then
+            PART_MagnifierContainer = part
         Else
             PART_MagnifierContainer = New ContentControl
         End If
@@ -122,8 +122,8 @@ Public Class MagnifyWindow
 
         ' The fade-out waits 400 ms and then takes 100 ms. Only opacity changes; visibility stays
         ' as it is.
-        Dim temp1 As New DoubleAnimation(0, New Duration(TimeSpan.FromMilliseconds(100))) With {.BeginTime = TimeSpan.FromMilliseconds(400)}
-        PART_MagnifierContainer.BeginAnimation(UIElement.OpacityProperty, temp1)
+        Dim fadeOut As New DoubleAnimation(0, New Duration(TimeSpan.FromMilliseconds(100))) With {.BeginTime = TimeSpan.FromMilliseconds(400)}
+        PART_MagnifierContainer.BeginAnimation(UIElement.OpacityProperty, fadeOut)
     End Sub
 
     Protected Overrides Sub OnMouseEnter(e As MouseEventArgs)
@@ -131,8 +131,8 @@ Public Class MagnifyWindow
 
         ' Starting a new opacity animation replaces a pending fade-out, so quickly re-entering
         ' cancels it.
-        Dim temp1 As New DoubleAnimation(1, New Duration(TimeSpan.FromMilliseconds(100)))
-        PART_MagnifierContainer.BeginAnimation(UIElement.OpacityProperty, temp1)
+        Dim fadeIn As New DoubleAnimation(1, New Duration(TimeSpan.FromMilliseconds(100)))
+        PART_MagnifierContainer.BeginAnimation(UIElement.OpacityProperty, fadeIn)
     End Sub
 
     Public Overrides Sub UpdateCaptionButtonVisibilities()
