@@ -81,7 +81,7 @@ Public Class AeroWindow
             Input.CommandBinding _
             = New Input.CommandBinding(SystemCommands.RestoreWindowCommand,
                                        (Sub(sender As Object,
-                                            e As Global.System.Windows.Input.ExecutedRoutedEventArgs)
+                                            e As Input.ExecutedRoutedEventArgs)
                                             SystemCommands.RestoreWindow(sender)
                                         End Sub),
                                        (Sub(sender As Object, e As Input.CanExecuteRoutedEventArgs)
@@ -131,7 +131,6 @@ Public Class AeroWindow
         CommandBindings.Add(restoreCommandBinding)
         CommandBindings.Add(minimizeCommandBinding)
         CommandBindings.Add(showSystemMenuCommandBinding)
-        Template = Template
         UpdateCaptionButtonVisibilities()
     End Sub
 #Region "DependencyProperties"
@@ -491,14 +490,7 @@ Public Class AeroWindow
 
             If (AlwaysShowBasicFrame) Then
 
-                Dim chrome As Shell.WindowChrome =
-                      Shell.WindowChrome.GetWindowChrome(Me)
-                Dim newChromeGlassFrameThickness As New _
-                  Thickness(0)
-
-
-                chrome.GlassFrameThickness =
-                  newChromeGlassFrameThickness
+                Shell.WindowChrome.GetWindowChrome(Me).GlassFrameThickness = New Thickness(0)
 
                 Return
 
@@ -716,43 +708,35 @@ Public Class AeroWindow
             If Not IsNothing(ResizeBorderExtension.LeftFrame) Then
                 If ResizeMode = ResizeMode.CanResize _
                         Or ResizeMode = ResizeMode.CanResizeWithGrip Then
-                    Dim originalBorder As Double = SystemParameters.ResizeFrameVerticalBorderWidth
                     ' Example: a resize border width of 4 plus LeftFrame 2 gives 6.
-                    leftBorder = ResizeBorderExtension.LeftFrame + originalBorder
+                    leftBorder = ResizeBorderExtension.LeftFrame + SystemParameters.ResizeFrameVerticalBorderWidth
                 Else
-                    Dim originalBorder As Double = SystemParameters.FixedFrameVerticalBorderWidth
-                    leftBorder = ResizeBorderExtension.LeftFrame + originalBorder
+                    leftBorder = ResizeBorderExtension.LeftFrame + SystemParameters.FixedFrameVerticalBorderWidth
                 End If
 
             End If
             If Not IsNothing(ResizeBorderExtension.TopFrame) Then
                 If ResizeMode = ResizeMode.CanResize _
                     Or ResizeMode = ResizeMode.CanResizeWithGrip Then
-                    Dim originalBorder As Double = SystemParameters.ResizeFrameHorizontalBorderHeight
-                    topBorder = ResizeBorderExtension.TopFrame + originalBorder
+                    topBorder = ResizeBorderExtension.TopFrame + SystemParameters.ResizeFrameHorizontalBorderHeight
                 Else
-                    Dim originalBorder As Double = SystemParameters.FixedFrameHorizontalBorderHeight
-                    topBorder = ResizeBorderExtension.TopFrame + originalBorder
+                    topBorder = ResizeBorderExtension.TopFrame + SystemParameters.FixedFrameHorizontalBorderHeight
                 End If
             End If
             If Not IsNothing(ResizeBorderExtension.RightFrame) Then
                 If ResizeMode = ResizeMode.CanResize _
                     Or ResizeMode = ResizeMode.CanResizeWithGrip Then
-                    Dim originalBorder As Double = SystemParameters.ResizeFrameVerticalBorderWidth
-                    rightBorder = ResizeBorderExtension.RightFrame + originalBorder
+                    rightBorder = ResizeBorderExtension.RightFrame + SystemParameters.ResizeFrameVerticalBorderWidth
                 Else
-                    Dim originalBorder As Double = SystemParameters.FixedFrameVerticalBorderWidth
-                    rightBorder = ResizeBorderExtension.RightFrame + originalBorder
+                    rightBorder = ResizeBorderExtension.RightFrame + SystemParameters.FixedFrameVerticalBorderWidth
                 End If
             End If
             If Not IsNothing(ResizeBorderExtension.BottomFrame) Then
                 If ResizeMode = ResizeMode.CanResize _
                         Or ResizeMode = ResizeMode.CanResizeWithGrip Then
-                    Dim originalBorder As Double = SystemParameters.ResizeFrameHorizontalBorderHeight
-                    bottomBorder = ResizeBorderExtension.BottomFrame + originalBorder
+                    bottomBorder = ResizeBorderExtension.BottomFrame + SystemParameters.ResizeFrameHorizontalBorderHeight
                 Else
-                    Dim originalBorder As Double = SystemParameters.FixedFrameHorizontalBorderHeight
-                    bottomBorder = ResizeBorderExtension.BottomFrame + originalBorder
+                    bottomBorder = ResizeBorderExtension.BottomFrame + SystemParameters.FixedFrameHorizontalBorderHeight
                 End If
             End If
         End If
