@@ -81,7 +81,6 @@ Public Structure WindowFrameThickness
         If str = "Full" Then Return WindowFrameThickness.Full
         Dim doubles As New List(Of Double?)
         Dim buf As String = ""
-        Dim commas As Byte = 0
         str = str.Replace(" ", "")
         For Each cc As Char In str
             If cc = "," Then
@@ -91,7 +90,6 @@ Public Structure WindowFrameThickness
                     doubles.Add(Double.Parse(buf, culture))
                 End If
                 buf = ""
-                commas += 1
             Else
                 buf &= cc
             End If
