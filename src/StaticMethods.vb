@@ -30,9 +30,9 @@ Public Module StaticMethods
     Friend Sub CopyFrom(toCollection As Controls.ColumnDefinitionCollection, fromCollection As GridLength())
         toCollection.Clear()
         For Each length In fromCollection
-            Dim row As New Controls.ColumnDefinition()
-            row.Width = length
-            toCollection.Add(row)
+            Dim column As New Controls.ColumnDefinition()
+            column.Width = length
+            toCollection.Add(column)
         Next
     End Sub
 
@@ -47,10 +47,10 @@ Public Module StaticMethods
         Return result.ToArray
     End Function
 
-    Function GetGridLengths(rows As Controls.ColumnDefinitionCollection) As GridLength()
+    Function GetGridLengths(columns As Controls.ColumnDefinitionCollection) As GridLength()
         Dim result As New List(Of GridLength)
-        For Each row In rows
-            result.Add(row.Width)
+        For Each column In columns
+            result.Add(column.Width)
         Next
         Return result.ToArray
     End Function
