@@ -110,7 +110,7 @@ Windows.DependencyProperty.Register("VisualState", _
     ''' This bitmap is owned by this element. It is reused across renders, recreated only when
     ''' the size changes, and released in Dispose.
     ''' </summary>
-    Private HeavyBitmap As Bitmap '' We need to draw on bitmap because Bitmap is heayweight class of Graphics/System.Drawing
+    Private HeavyBitmap As Bitmap '' We need to draw on bitmap because Bitmap is heavyweight class of Graphics/System.Drawing
     Private HeavyGraphics As Graphics '' We need to draw on bitmap instead of windows form
     Protected Overrides Sub OnRender(drawingContext As Windows.Media.DrawingContext)
         ' A Bitmap cannot be made with zero width or height. An element less than a pixel wide
