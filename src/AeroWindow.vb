@@ -52,7 +52,8 @@ Public Class AeroWindow
         UpdateAllAeroProperties()
         SetBasicFrameVisibility()
 
-        Template = Templates.AeroWindowNormalTemplate
+        ' The overridable picks the template, so a derived window starts with its own.
+        OnTitleBarChanged()
         Dim closeCommandBinding As _
             Input.CommandBinding _
             = New Input.CommandBinding(SystemCommands.CloseWindowCommand,

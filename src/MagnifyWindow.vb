@@ -30,11 +30,6 @@ Public Class MagnifyWindow
         End Set
     End Property
 
-    Public Sub New()
-        MyBase.New()
-        Template = Templates.MagnifyWindowNormalTemplate
-    End Sub
-
     Protected Overrides Sub OnTitleBarChanged()
         Template = If(IsNothing(TitleBarContent), Templates.MagnifyWindowNormalTemplate, Templates.MagnifyWindowTitleBarContentTemplate)
     End Sub
